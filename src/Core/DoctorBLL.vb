@@ -1,0 +1,8 @@
+Namespace Cylaza.Sysatro.CAS.Core
+
+    ''' <summary>
+    ''' The booking page creates it and calls nothing on it.
+    ''' </summary>
+    Public Class DoctorBLL
+    End Class
+End Namespace

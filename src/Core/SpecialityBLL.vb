@@ -1,0 +1,8 @@
+Namespace Cylaza.Sysatro.CAS.Core
+
+    ''' <summary>
+    ''' The booking page creates it and calls nothing on it.
+    ''' </summary>
+    Public Class SpecialityBLL
+    End Class
+End Namespace
