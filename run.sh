@@ -54,7 +54,13 @@ serve() { fastcgi-mono-server4 /applications=/:"$ROOT" /socket=tcp:127.0.0.1:900
 if [ "${1:-start}" = test ]; then
   serve > logs/fastcgi.log 2>&1 &
   for i in $(seq 90); do curl -sf -o /dev/null http://127.0.0.1:8080/stubs/SignIn.aspx && break; sleep 1; done
-  dotnet test tests/Tests.vbproj -nologo
+  set +e
+  dotnet test tests/Tests.vbproj -nologo | tee logs/test.log
+  rc=${PIPESTATUS[0]}
+  sed -nE 's/.*Failed: +([0-9]+), Passed: +([0-9]+).*/\2 passed, \1 failed/p' logs/test.log
+  pkill -f fastcgi-mono-server4
+  nginx -c /tmp/cas-nginx.conf -s stop
+  exit $rc
 else
   echo "Serving http://127.0.0.1:8080/src/NewAppointment.aspx?Ecode=CT01&Date=$(date +%d/%m/%Y)&Time=09:30-20&AE=A"
   serve
