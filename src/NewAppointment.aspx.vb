@@ -287,18 +287,20 @@ Public Class RadiologyAppointmentPage
                     DOB = If(IsDBNull(_RadDto.DOB) = True, Date.Today, _RadDto.DOB)
                     ' A patient born today leaves the age boxes untouched.
                     If DateDiff(DateInterval.Day, DOB, Date.Today()) <> 0 Then
-                        ' DateDiff by Year counts calendar-year boundaries, so it overshoots when
-                        ' the birthday is still ahead. The months then come out negative, and the
-                        ' borrow fixes both. Example: born in November, seen in March 14 calendar
-                        ' years later, 14 years and -8 months become 13 years and 4 months.
+                        ' DateDiff by Year and by Month counts calendar boundaries, so each
+                        ' overshoots when the birthday is still ahead. The months step back one
+                        ' when the day of the month is still ahead, and the borrow fixes the years.
+                        ' Example: born 20 November, seen 15 March 14 calendar years later, -8
+                        ' months become -9, then 13 years, 3 months and 23 days.
                         Dim iYears = DateDiff(DateInterval.Year, DOB, Date.Today())
                         Dim iMonths As Long = DateDiff(DateInterval.Month, DOB.AddYears(iYears), Date.Today())
+                        If DOB.AddYears(iYears).AddMonths(iMonths) > Date.Today() Then iMonths -= 1
                         If iMonths < 0 Then
                             iYears = iYears - 1
                             iMonths = 12 + iMonths
                         End If
 
-                        Dim iDays As Long = (DateDiff(DateInterval.Month, DOB.AddYears(iYears).AddMonths(iMonths), Date.Today()))
+                        Dim iDays As Long = (DateDiff(DateInterval.Day, DOB.AddYears(iYears).AddMonths(iMonths), Date.Today()))
                         txtAgeDays.Value = iDays
                         txtAgeMonths.Value = iMonths
                         txtAgeYears.Value = iYears
@@ -580,12 +582,13 @@ Public Class RadiologyAppointmentPage
             If DateDiff(DateInterval.Day, DOB, Date.Today()) <> 0 Then
                 Dim iYears = DateDiff(DateInterval.Year, DOB, Date.Today())
                 Dim iMonths As Long = DateDiff(DateInterval.Month, DOB.AddYears(iYears), Date.Today())
+                If DOB.AddYears(iYears).AddMonths(iMonths) > Date.Today() Then iMonths -= 1
                 If iMonths < 0 Then
                     iYears = iYears - 1
                     iMonths = 12 + iMonths
                 End If
 
-                Dim iDays As Long = (DateDiff(DateInterval.Month, DOB.AddYears(iYears).AddMonths(iMonths), Date.Today()))
+                Dim iDays As Long = (DateDiff(DateInterval.Day, DOB.AddYears(iYears).AddMonths(iMonths), Date.Today()))
                 txtAgeDays.Value = iDays
                 txtAgeMonths.Value = iMonths
                 txtAgeYears.Value = iYears
