@@ -259,13 +259,14 @@ Public Class RadiologyAppointmentPage
 
                         clsCriteria.Clear()
                         ' Rebound without the Active filter so an inactive stored salutation can
-                        ' still be selected. After this bind there is no "--Select--" item at
-                        ' index 0.
+                        ' still be selected. The "--Select--" item goes back at index 0, which
+                        ' ValidatePage rejects.
                         dt = _Salutation.RetrieveAsDt(clsCriteria)
                         cmbSalutation.DataSource = dt
                         cmbSalutation.DataTextField = "SaAlias"
                         cmbSalutation.DataValueField = "SaCode"
                         cmbSalutation.DataBind()
+                        cmbSalutation.Items.Insert(0, New ListItem("--Select--", 0))
 
                         cmbSalutation.SelectedValue = _RadDto.SalutationCode
 
@@ -503,14 +504,15 @@ Public Class RadiologyAppointmentPage
         Dim _genFun As New GenFunction
         Dim Allergy As String = " "
         clsCriteria.Clear()
-        ' Bound without the Active filter so the patient's stored salutation can be selected. This
-        ' replaces the "--Select--" item that Page_Load put at index 0.
+        ' Bound without the Active filter so the patient's stored salutation can be selected. The
+        ' "--Select--" item goes back at index 0, which ValidatePage rejects.
         dt = _Salutation.RetrieveAsDt(clsCriteria)
 
         cmbSalutation.DataSource = dt
         cmbSalutation.DataTextField = "SaAlias"
         cmbSalutation.DataValueField = "SaCode"
         cmbSalutation.DataBind()
+        cmbSalutation.Items.Insert(0, New ListItem("--Select--", 0))
         Dim DeathStatus As Integer = 0
         DeathStatus = (New PatientBLL).CheckDeathStatus(hdnPatientId.Value)
 
