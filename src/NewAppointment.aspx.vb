@@ -1108,8 +1108,11 @@ Public Class RadiologyAppointmentPage
 
                 If txtPatientId.Value <> "" Then _RadDto.PatientNo = txtPatientId.Value
 
-                _Criteria.Add("PtNo", "=", _RadDto.PatientNo.Trim(), "")
-                _PatientDto = _PatientBll.Retrieve(_Criteria)(0)
+                ' A patient typed in by hand has no number; a number that is given must match.
+                If _RadDto.PatientNo.Trim() <> "" Then
+                    _Criteria.Add("PtNo", "=", _RadDto.PatientNo.Trim(), "")
+                    _PatientDto = _PatientBll.Retrieve(_Criteria)(0)
+                End If
 
                 _RadDto.EquipmentCode = hdnMachineCode.Value
                 _RadDto.EquipmentTypeCode = hdnEqTypeCode.Value
