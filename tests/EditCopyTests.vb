@@ -50,7 +50,7 @@ Public Class EditCopyTests
         Assert.Equal({title, "F", eq & "B"}, {"cmbSalutation", "DdlGender", "cmbProcedure"}.Select(AddressOf browser.Selected))
         Assert.Contains("disabled", browser.Tag("txtFirstName"))
         Assert.Contains("disabled", browser.Tag("cmbSalutation"))
-        Assert.Contains("SetAge('20/03/2000')", browser.Html)
+        Assert.Contains("SetAge('20/03/2000');", browser.Html)
         Assert.Contains("$('#AppSearch').css('display','none');", browser.Html)
 
         browser.Open(Data.PageUrl(eq, "09:30-15", copy & "NOTHERE"))

@@ -18,9 +18,11 @@ Namespace Cylaza.Sysatro.CAS.Core
 
         ''' <summary>
         ''' Registers the script through ScriptManager, so it also reaches partial postbacks. With
-        ''' afterLoad it runs once the page's elements exist, otherwise where the form begins.
+        ''' afterLoad it runs once the page's elements exist, otherwise where the form begins. The
+        ''' ";" keeps it apart from the next script, which Mono writes right after it.
         ''' </summary>
         Public Sub RunScript(ByVal page As Web.UI.Page, ByVal script As String, ByVal afterLoad As Boolean)
+            script &= ";"
             If afterLoad Then
                 Web.UI.ScriptManager.RegisterStartupScript(page, page.GetType, Guid.NewGuid.ToString, script, True)
             Else
