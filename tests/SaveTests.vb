@@ -57,30 +57,21 @@ Public Class SaveTests
     End Sub
 
     <Fact>
-    Public Sub CutMovesTheBookingAndCancelsTheSource()
+    Public Sub CutCancelsTheSourceOnlyAfterASuccessfulSave()
         Dim ho = Data.Hospital("Y"), eq = Data.Machine(ho, "09:00-12:00/15")
         Dim source = Data.Booking(eq, "09:00", "09:15")
+        Dim cut = Data.PageUrl(eq, "11:00-15", "&AE=E&AppSerial=" & source & "&AppLhCode=" & ho & "&CopyMode=X")
         Dim browser = Site.SignedIn(ho)
-        browser.Open(Data.PageUrl(eq, "11:00-15", "&AE=E&AppSerial=" & source & "&AppLhCode=" & ho & "&CopyMode=X"))
+        browser.Open(cut & "&InsIndi=Cash&SerialNo=" & New String("9"c, 30))
+        browser.Post("btnSaveAppointment")
+        Assert.Contains("ShowError('Error','", browser.Html)
+        Assert.Equal("N 1", Stored("cancelled || ' ' || count(*) OVER ()", "bk_slno = @p0 OR eq_code = @p1", source, eq))
 
+        browser.Open(cut)
         browser.Post("btnSaveAppointment")
 
         Assert.Equal("Y Cancelled From Cut operation", Stored("concat_ws(' ', cancelled, cancel_remarks)", "bk_slno = @p0", source))
         Assert.Equal("N Booked Patient", Stored("concat_ws(' ', cancelled, pt_name)", "eq_code = @p0 AND from_time::time = '11:00'", eq))
-    End Sub
-
-    <Fact>
-    Public Sub AFailedSaveShowsItsMessageAndLeavesTheCutSource()
-        Dim ho = Data.Hospital("Y"), eq = Data.Machine(ho, "09:00-12:00/15")
-        Dim source = Data.Booking(eq, "09:00", "09:15")
-        Dim browser = Site.SignedIn(ho)
-        browser.Open(Data.PageUrl(eq, "11:00-15", "&AE=E&AppSerial=" & source & "&AppLhCode=" & ho & "&CopyMode=X&InsIndi=Cash&SerialNo=" & New String("9"c, 30)))
-
-        browser.Post("btnSaveAppointment")
-
-        Assert.Contains("ShowError('Error','", browser.Html)
-        Assert.Equal("N", Stored("cancelled", "bk_slno = @p0", source))
-        Assert.Equal("1", Stored("count(*)", "eq_code = @p0", eq))
     End Sub
 
     <Fact>
