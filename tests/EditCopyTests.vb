@@ -59,7 +59,8 @@ Public Class EditCopyTests
 
     ''' <summary>
     ''' A date of birth 26 years and monthsBack months ago, on a day of the month still ahead or
-    ''' not; the boxes must show the whole years, months and days since then.
+    ''' not; after edit and after picking such a patient, the boxes must show the whole years,
+    ''' months and days since then.
     ''' </summary>
     <Theory>
     <InlineData(3, True)>
@@ -80,7 +81,13 @@ Public Class EditCopyTests
 
         browser.Open(Data.PageUrl(eq, "10:00-30", "&AE=E&AppSerial=" & serial & "&AppLhCode=" & ho))
 
-        Assert.Equal({(months \ 12).ToString, (months Mod 12).ToString, (Date.Today - dob.AddMonths(months)).Days.ToString},
-            {"txtAgeYears", "txtAgeMonths", "txtAgeDays"}.Select(AddressOf browser.Value))
+        Dim age = {(months \ 12).ToString, (months Mod 12).ToString, (Date.Today - dob.AddMonths(months)).Days.ToString}
+        Assert.Equal(age, {"txtAgeYears", "txtAgeMonths", "txtAgeDays"}.Select(AddressOf browser.Value))
+
+        Dim pt = Data.Patient("Aged Person")
+        Data.Sql("UPDATE patient SET ptdob = @p1 WHERE ptno = @p0", pt, dob)
+        browser.Open(Data.PageUrl(eq, "11:00-15"))
+        browser.Post("btnRowClick", "hdnPatientId=" & pt)
+        Assert.Equal(age, {"txtAgeYears", "txtAgeMonths", "txtAgeDays"}.Select(AddressOf browser.Value))
     End Sub
 End Class
