@@ -726,7 +726,8 @@ Public Class RadiologyAppointmentPage
             End If
 
         Catch ex As Exception
-            ' The exception is swallowed, and the grid keeps its previous rows.
+            _genFun.AddToLogFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genFun.RunScript(Me, "ShowError('Error','Failed to Search Patients')", False)
             dt.Dispose()
         End Try
     End Sub
@@ -1004,7 +1005,7 @@ Public Class RadiologyAppointmentPage
     End Sub
 
     Public Function IsEmail(ByVal email As String) As Boolean
-        Static regexSearch As New Regex("^[_a-z0-9-]+(.[a-z0-9-]+)@[a-z0-9-]+(.[a-z0-9-]+)*(.[a-z]{2,4})$")
+        Static regexSearch As New Regex("^[_a-z0-9-]+(.[a-z0-9-]+)@[a-z0-9-]+(.[a-z0-9-]+)*(.[a-z]{2,4})$", RegexOptions.IgnoreCase)
         Return regexSearch.IsMatch(email)
     End Function
 
@@ -1144,8 +1145,8 @@ Public Class RadiologyAppointmentPage
 
                 _genFun.ConvertToDate(txtDOB.Value, _RadDto.DOB, "dd/MM/yyyy")
 
-                ' A blank age box stores 0. Non-numeric text makes CInt throw, and the Catch only
-                ' logs it.
+                ' A blank age box stores 0. Non-numeric text makes CInt throw, and the Catch logs it
+                ' and tells the user that nothing was saved.
                 _RadDto.DayAge = If(txtAgeDays.Value.Trim = "" Or txtAgeDays.Value.Trim.Length <= 0, 0, CInt(txtAgeDays.Value.Trim))
                 _RadDto.MonthAge = If(txtAgeMonths.Value.Trim = "" Or txtAgeMonths.Value.Trim.Length <= 0, 0, CInt(txtAgeMonths.Value.Trim))
                 _RadDto.YearAge = If(txtAgeYears.Value.Trim = "" Or txtAgeYears.Value.Trim.Length <= 0, 0, CInt(txtAgeYears.Value.Trim))
@@ -1235,6 +1236,10 @@ Public Class RadiologyAppointmentPage
                         _RadDto.Remarks = "Cancelled From Cut operation"
 
                         isSuccess = _cssdBll.CancelAppoinment(_RadDto)
+                        If Not isSuccess Then
+                            _genFun.RunScript(Me, "ShowError('Error','Data Saved, but Failed to Cancel the Original Appointment')", False)
+                            Exit Sub
+                        End If
                     End If
 
                     _genFun.RunScript(Me, "ShowError('Info','Data Saved Successfully')", False)
@@ -1247,8 +1252,8 @@ Public Class RadiologyAppointmentPage
                     _genFun.RunScript(Me, "ShowError('Error','" + Web.HttpUtility.JavaScriptStringEncode(CStr(_result)) + "')", False)
                 End If
             Catch ex As Exception
-                ' Errors are only logged, and no message reaches the user.
                 _genFun.AddToLogFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+                _genFun.RunScript(Me, "ShowError('Error','Failed to Save Appointment')", False)
             End Try
 
         End If

@@ -47,8 +47,11 @@ Public Class SaveTests
         Dim ho = Data.Hospital("Y"), eq = Data.Machine(ho, "09:00-12:00/15")
         Dim browser = Site.SignedIn(ho)
         browser.Open(Data.PageUrl(eq, "09:30-15"))
+        Dim form = {"cmbSalutation=1", "txtFirstName=Walk In", "txtMobile=0511", "txtDOB=01/02/2003", "cmbProcedure=" & eq & "A"}
+        browser.Post("btnSaveAppointment", form.Append("txtAgeDays=x").ToArray)
+        Assert.Contains("ShowError('Error','Failed to Save Appointment')", browser.Html)
 
-        browser.Post("btnSaveAppointment", "cmbSalutation=1", "txtFirstName=Walk In", "txtMobile=0511", "txtDOB=01/02/2003", "cmbProcedure=" & eq & "A")
+        browser.Post("btnSaveAppointment", form.Append("txtAgeDays=").ToArray)
 
         Assert.Contains("Data Saved Successfully", browser.Html)
         Dim serial = Stored("bk_slno", "eq_code = @p0 AND pt_no = ''", eq)
