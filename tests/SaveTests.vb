@@ -47,7 +47,7 @@ Public Class SaveTests
         Dim ho = Data.Hospital("Y"), eq = Data.Machine(ho, "09:00-12:00/15")
         Dim browser = Site.SignedIn(ho)
         browser.Open(Data.PageUrl(eq, "09:30-15"))
-        Dim form = {"cmbSalutation=1", "txtFirstName=Walk In", "txtMobile=0511", "txtDOB=01/02/2003", "cmbProcedure=" & eq & "A"}
+        Dim form = {"cmbSalutation=1", "txtFirstName=Walk O'In", "txtMobile=0511", "txtDOB=01/02/2003", "cmbProcedure=" & eq & "A"}
         browser.Post("btnSaveAppointment", form.Append("txtAgeDays=x").ToArray)
         Assert.Contains("ShowError('Error','Failed to Save Appointment')", browser.Html)
 
@@ -56,7 +56,7 @@ Public Class SaveTests
         Assert.Contains("Data Saved Successfully", browser.Html)
         Dim serial = Stored("bk_slno", "eq_code = @p0 AND pt_no = ''", eq)
         browser.Open(Data.PageUrl(eq, "09:30-15", "&AE=E&AppSerial=" & serial & "&AppLhCode=" & ho))
-        Assert.Equal({"New Patient", "Walk In"}, {"lblPatientID", "txtFirstName"}.Select(AddressOf browser.Value))
+        Assert.Equal({"New Patient", "Walk O'In"}, {"lblPatientID", "txtFirstName"}.Select(AddressOf browser.Value))
     End Sub
 
     <Fact>

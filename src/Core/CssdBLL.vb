@@ -75,10 +75,14 @@ Namespace Cylaza.Sysatro.CAS.Core
                 .Priority = row("priority").ToString, .Cancelled = row("cancelled") = "Y"}
         End Function
 
+        ''' <summary>
+        ''' The page doubles apostrophes in name, address and remarks for SQL literals; they are
+        ''' halved back here, as the values go in as parameters.
+        ''' </summary>
         Private Function BookingValues(ByVal dto As RadiologyDTO) As List(Of Object)
             Return New List(Of Object) From {dto.EquipmentCode, dto.EquipmentTypeCode, dto.BookDate, dto.FromTime, dto.ToTime, dto.OldToTime, dto.PatientNo.Trim, dto.SalutationCode, dto.Salutation,
-                dto.PatientName, dto.Gender, dto.DOB, dto.DayAge, dto.MonthAge, dto.YearAge, dto.Mobile, dto.Email, dto.Address1, dto.Address2, dto.Remarks, dto.OralChanrge, dto.IVCharge,
-                If(dto.PTC_CONFIRM = "Y"c, "Y", "N"), dto.ConfirmationRemarks, dto.Reference, dto.RefHospCode, dto.RefDoctorCode, If(Convert.ToString(dto.DoCode) = "", Nothing, dto.DoCode),
+                dto.PatientName.Replace("''", "'"), dto.Gender, dto.DOB, dto.DayAge, dto.MonthAge, dto.YearAge, dto.Mobile, dto.Email, dto.Address1.Replace("''", "'"), dto.Address2.Replace("''", "'"),
+                dto.Remarks.Replace("''", "'"), dto.OralChanrge, dto.IVCharge, If(dto.PTC_CONFIRM = "Y"c, "Y", "N"), dto.ConfirmationRemarks.Replace("''", "'"), dto.Reference, dto.RefHospCode, dto.RefDoctorCode, If(Convert.ToString(dto.DoCode) = "", Nothing, dto.DoCode),
                 dto.ProcCode, dto.OutletCode, dto.BillCounterCode, dto.UserCode, dto.MultiHospitalCode, dto.RadToken, dto.SerialNo, If(dto.Insindication = "Y"c, "Y", "N"), dto.Priority}
         End Function
 
