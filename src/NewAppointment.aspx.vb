@@ -210,13 +210,13 @@ Public Class RadiologyAppointmentPage
                         lblPatientID.Visible = True
                         txtPatientId.Value = _RadDto.PatientNo
                         If _RadDto.PatientNo.ToString.Trim.Length > 0 Then
-                            Dim strAppDate As Date
+                            Dim dAppDate As Date
                             Dim strSelectAppDate As Date
-                            _genFun.ConvertToDate(lblAppDate.InnerHtml, strAppDate, "dd/MM/yyyy")
+                            _genFun.ConvertToDate(lblAppDate.InnerHtml, dAppDate, "dd/MM/yyyy")
                             _genFun.ConvertToDate(Request("Date"), strSelectAppDate, "dd/MM/yyyy")
 
                             Dim AppHistory As DataTable
-                            AppHistory = _cssdBll.GetMachineAppointmentHistory(_RadDto.PatientNo, strAppDate, 500, False)
+                            AppHistory = _cssdBll.GetMachineAppointmentHistory(_RadDto.PatientNo, dAppDate, 500, False)
 
                             AppHistoryGrid.DataSource = AppHistory
                             AppHistoryGrid.DataBind()
@@ -337,20 +337,20 @@ Public Class RadiologyAppointmentPage
                     FillFreeSlots(Request("Date"), Request("Ecode"), Request("Time"), Request("AE"), Request("AppSerial"))
 
                     Dim sTime As Date
-                    Dim dDefButime As Date
+                    Dim dDefaultEndTime As Date
 
                     ' The default end is the start plus the duration from the query string, e.g.
                     ' 09:30 plus 20 is 09:50. That value must be in the list FillFreeSlots just
                     ' built. Otherwise setting SelectedValue throws and the Catch redirects to the
                     ' error form.
-                    Dim newTime() As String = Request("Time").Split("-")
-                    _genFun.ConvertToTime(newTime(0), sTime, "HH:mm")
+                    Dim timeParts() As String = Request("Time").Split("-")
+                    _genFun.ConvertToTime(timeParts(0), sTime, "HH:mm")
 
-                    dDefButime = sTime.AddMinutes(Val(lblAppDuration.InnerHtml))
+                    dDefaultEndTime = sTime.AddMinutes(Val(lblAppDuration.InnerHtml))
 
-                    cmbSlotTimeTo.SelectedValue = dDefButime.ToString("HH:mm", CultureInfo.InvariantCulture)
+                    cmbSlotTimeTo.SelectedValue = dDefaultEndTime.ToString("HH:mm", CultureInfo.InvariantCulture)
                     ' Kept so SaveAppoinment can pass the original end time as OldToTime.
-                    hidoldtotime.Value = dDefButime.ToString("HH:mm", CultureInfo.InvariantCulture)
+                    hidoldtotime.Value = dDefaultEndTime.ToString("HH:mm", CultureInfo.InvariantCulture)
 
                     ' A missing CopyMode compares equal to "" in VB, so this branch is the plain
                     ' edit. Only here is hdnMode set to "E"; a copy or cut leaves it empty.
@@ -421,13 +421,13 @@ Public Class RadiologyAppointmentPage
             _genFun.RunScript(Me, "showreftxt();", False)
         End If
 
-        Dim str As String
+        Dim sChargeStatus As String
 
-        Dim _obj As New RadiologyBLL
-        str = _obj.GetChargeStatusForHospital(Session("HoCode"))
+        Dim objRadiology As New RadiologyBLL
+        sChargeStatus = objRadiology.GetChargeStatusForHospital(Session("HoCode"))
 
         ' Any value other than "N" or "Y" leaves the charges row's display as it was.
-        Select Case str
+        Select Case sChargeStatus
             Case "N"
 
                 trchargesid.Style.Add("display", "none")
@@ -456,8 +456,8 @@ Public Class RadiologyAppointmentPage
         If cmbSlotTimeTo.SelectedIndex >= 0 Then
             Dim tFromDate As Date = Nothing
             Dim tToDate As Date = Nothing
-            Dim newTime() As String = Request("Time").Split("-")
-            _genFun.ConvertToTime(newTime(0), tFromDate, "HH:mm")
+            Dim timeParts() As String = Request("Time").Split("-")
+            _genFun.ConvertToTime(timeParts(0), tFromDate, "HH:mm")
             _genFun.ConvertToTime(cmbSlotTimeTo.SelectedItem.ToString(), tToDate, "HH:mm")
             lblAppDuration.InnerHtml = (DateDiff(DateInterval.Minute, tFromDate, tToDate)) & " Minutes"
             ' Page_Load hid the history panel on this postback, so it is shown again when the grid
@@ -599,10 +599,10 @@ Public Class RadiologyAppointmentPage
             DdlGender.SelectedValue = _PatientCriDto.PtGender
 
             If _PatientCriDto.PtNo.Trim.Length > 0 Then
-                Dim strAppDate As Date
-                _genFun.ConvertToDate(lblAppDate.InnerText, strAppDate, "dd/MM/yyyy")
+                Dim dAppDate As Date
+                _genFun.ConvertToDate(lblAppDate.InnerText, dAppDate, "dd/MM/yyyy")
 
-                DtAppointmentHistory = _cssdBll.GetMachineAppointmentHistory(_PatientCriDto.PtNo, strAppDate, 500, False)
+                DtAppointmentHistory = _cssdBll.GetMachineAppointmentHistory(_PatientCriDto.PtNo, dAppDate, 500, False)
                 AppHistoryGrid.DataSource = DtAppointmentHistory
                 AppHistoryGrid.DataBind()
                 BindGridColor()
@@ -741,16 +741,16 @@ Public Class RadiologyAppointmentPage
     Private Function FillFreeSlots(sDate As String, sMachines As String, sStartTime As String, sMode As String, Optional nAppSerial As Long = 0) As System.Collections.IEnumerable
         Dim _genFun As New GenFunction
         Dim objSchedule As New ScheduleBLL()
-        Dim objEqipment As New CssdBLL()
+        Dim objEquipment As New CssdBLL()
         Dim objAppointment As New AppointmentBLL()
-        Dim drSchedule As DataTable = New DataTable
-        Dim drAppointment As DataTable = New DataTable
+        Dim dtSchedule As DataTable = New DataTable
+        Dim dtAppointments As DataTable = New DataTable
         Dim clsAppBlock As New AppBlockBLL()
         Dim dtBlockings As DataTable = New DataTable
         Dim bFound As Boolean
         Dim bEnableList As Boolean
-        Dim NewSDate As Date
-        Dim NewSDAy As Date
+        Dim ScheduleDate As Date
+        Dim SlotTime As Date
 
         Dim sStatus As New List(Of String)
         Dim rows As DataRow()
@@ -763,25 +763,25 @@ Public Class RadiologyAppointmentPage
             ' An empty or unparsable date falls back to today, so the list is then built from
             ' today's schedule.
             If sDate = "" Then
-                NewSDate = Date.Today()
+                ScheduleDate = Date.Today()
             Else
-                If _genFun.ConvertToDate(sDate, NewSDate, "dd/MM/yyyy") = False Then
-                    NewSDate = Date.Today()
+                If _genFun.ConvertToDate(sDate, ScheduleDate, "dd/MM/yyyy") = False Then
+                    ScheduleDate = Date.Today()
                 End If
             End If
 
             ' Cleared first so a rebuild never mixes in end times from an earlier call.
             cmbSlotTimeTo.Items.Clear()
 
-            drSchedule = objEqipment.GetScheduleForMachine(sMachines, NewSDate, NewSDate, Session("HoCode"))
-            drAppointment = objEqipment.GetAppointmentForMachine(sMachines, NewSDate, NewSDate, "")
-            dtBlockings = objEqipment.GetAppSlotBlockingForMachine(sMachines, NewSDate, NewSDate)
+            dtSchedule = objEquipment.GetScheduleForMachine(sMachines, ScheduleDate, ScheduleDate, Session("HoCode"))
+            dtAppointments = objEquipment.GetAppointmentForMachine(sMachines, ScheduleDate, ScheduleDate, "")
+            dtBlockings = objEquipment.GetAppSlotBlockingForMachine(sMachines, ScheduleDate, ScheduleDate)
 
-            For Each drow As DataRow In drSchedule.Rows
+            For Each drow As DataRow In dtSchedule.Rows
 
-                NewSDAy = drow("FromTime")
+                SlotTime = drow("FromTime")
 
-                While NewSDAy <= drow("ToTime")
+                While SlotTime <= drow("ToTime")
                     Dim Strfilter As String = ""
 
                     ' Break rows get the same blocking and booking tests as the Else branch, with
@@ -791,7 +791,7 @@ Public Class RadiologyAppointmentPage
                         ' The break window includes its start and excludes its end, so
                         ' BreakEndTime itself can be listed. A step inside the break is skipped
                         ' silently before listing starts, and ends the list after it.
-                        If (NewSDAy >= drow("BreakStartTime") And NewSDAy < drow("BreakEndTime")) Then
+                        If (SlotTime >= drow("BreakStartTime") And SlotTime < drow("BreakEndTime")) Then
                             If bEnableList = True Then
                                 bFound = True
                                 Exit While
@@ -804,8 +804,8 @@ Public Class RadiologyAppointmentPage
                             ' ApBk_AppNFrom and ApBk_AppNTo columns, e.g. 09:30 becomes 930 and
                             ' 14:05 becomes 1405. A step counts as taken when From <= step < To,
                             ' so a blocking that ends exactly at the step leaves it free.
-                            Strfilter = Val(NewSDAy.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [ApBk_AppNFrom] and "
-                            Strfilter = Strfilter & Val(NewSDAy.ToString("HHmm", CultureInfo.InvariantCulture)) & " < [ApBk_AppNTo] "
+                            Strfilter = Val(SlotTime.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [ApBk_AppNFrom] and "
+                            Strfilter = Strfilter & Val(SlotTime.ToString("HHmm", CultureInfo.InvariantCulture)) & " < [ApBk_AppNTo] "
                             Strfilter = Strfilter & " and [BLOCK_CANCEL]='N' "
 
                             rows = dtBlockings.Select(Strfilter)
@@ -819,8 +819,8 @@ Public Class RadiologyAppointmentPage
                                 ' Quotes in the machine code are doubled so the DataTable.Select
                                 ' filter stays well formed.
                                 Strfilter = "[EQ_CODE]='" & Replace(sMachines, "'", "''") & "' and "
-                                Strfilter = Strfilter & Val(NewSDAy.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [ApBk_AppNFrom] and "
-                                Strfilter = Strfilter & Val(NewSDAy.ToString("HHmm", CultureInfo.InvariantCulture)) & " < [ApBk_AppNTo] "
+                                Strfilter = Strfilter & Val(SlotTime.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [ApBk_AppNFrom] and "
+                                Strfilter = Strfilter & Val(SlotTime.ToString("HHmm", CultureInfo.InvariantCulture)) & " < [ApBk_AppNTo] "
                                 Strfilter = Strfilter & " and [BOOK_CANCEL]='N' "
 
                                 ' When editing, the appointment being edited is left out, so its
@@ -829,7 +829,7 @@ Public Class RadiologyAppointmentPage
                                     Strfilter = Strfilter & " and [BK_SLNO]<>" & nAppSerial
                                 End If
 
-                                approws = drAppointment.Select(Strfilter)
+                                approws = dtAppointments.Select(Strfilter)
 
                                 If approws.Count > 0 Then
                                     If bEnableList = True Then
@@ -843,7 +843,7 @@ Public Class RadiologyAppointmentPage
                                     ' time and stays on for the rest of the walk. Steps before the
                                     ' start that are free, blocked or booked are passed over
                                     ' without effect.
-                                    If (Val(Replace(sStartTime, ":", "")) <= Val(NewSDAy.ToString("HHmm", CultureInfo.InvariantCulture))) Then
+                                    If (Val(Replace(sStartTime, ":", "")) <= Val(SlotTime.ToString("HHmm", CultureInfo.InvariantCulture))) Then
                                         bEnableList = True
                                     End If
 
@@ -854,8 +854,8 @@ Public Class RadiologyAppointmentPage
                                         ' 09:15, and a booking from 09:45. Step 09:00 is before
                                         ' the start, 09:15 turns listing on, 09:30 is listed, and
                                         ' 09:45 ends the list, so only 09:30 is offered.
-                                        If (Val(Replace(sStartTime, ":", "")) < Val(NewSDAy.ToString("HHmm", CultureInfo.InvariantCulture))) Then
-                                            cmbSlotTimeTo.Items.Add(NewSDAy.ToString("HH:mm", CultureInfo.InvariantCulture))
+                                        If (Val(Replace(sStartTime, ":", "")) < Val(SlotTime.ToString("HHmm", CultureInfo.InvariantCulture))) Then
+                                            cmbSlotTimeTo.Items.Add(SlotTime.ToString("HH:mm", CultureInfo.InvariantCulture))
 
                                         End If
                                     End If
@@ -871,8 +871,8 @@ Public Class RadiologyAppointmentPage
 
                         ' Same blocking and booking checks as the break branch, without the break
                         ' window.
-                        Strfilter = Val(NewSDAy.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [ApBk_AppNFrom] and "
-                        Strfilter = Strfilter & Val(NewSDAy.ToString("HHmm", CultureInfo.InvariantCulture)) & " < [ApBk_AppNTo] "
+                        Strfilter = Val(SlotTime.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [ApBk_AppNFrom] and "
+                        Strfilter = Strfilter & Val(SlotTime.ToString("HHmm", CultureInfo.InvariantCulture)) & " < [ApBk_AppNTo] "
                         Strfilter = Strfilter & " and [BLOCK_CANCEL]='N' "
 
                         rows = dtBlockings.Select(Strfilter)
@@ -885,15 +885,15 @@ Public Class RadiologyAppointmentPage
 
                         Else
                             Strfilter = "[EQ_CODE]='" & Replace(sMachines, "'", "''") & "' and "
-                            Strfilter = Strfilter & Val(NewSDAy.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [ApBk_AppNFrom] and "
-                            Strfilter = Strfilter & Val(NewSDAy.ToString("HHmm", CultureInfo.InvariantCulture)) & " < [ApBk_AppNTo] "
+                            Strfilter = Strfilter & Val(SlotTime.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [ApBk_AppNFrom] and "
+                            Strfilter = Strfilter & Val(SlotTime.ToString("HHmm", CultureInfo.InvariantCulture)) & " < [ApBk_AppNTo] "
                             Strfilter = Strfilter & " and [BOOK_CANCEL]='N' "
 
                             If sMode = "E" AndAlso nAppSerial > 0 Then
                                 Strfilter = Strfilter & " and [BK_SLNO]<>" & nAppSerial
                             End If
 
-                            approws = drAppointment.Select(Strfilter)
+                            approws = dtAppointments.Select(Strfilter)
 
                             If approws.Count > 0 Then
                                 If bEnableList = True Then
@@ -902,14 +902,14 @@ Public Class RadiologyAppointmentPage
                                 End If
                             Else
 
-                                If (Val(Replace(sStartTime, ":", "")) <= Val(NewSDAy.ToString("HHmm", CultureInfo.InvariantCulture))) Then
+                                If (Val(Replace(sStartTime, ":", "")) <= Val(SlotTime.ToString("HHmm", CultureInfo.InvariantCulture))) Then
                                     bEnableList = True
                                 End If
 
                                 If bEnableList = True Then
 
-                                    If (Val(Replace(sStartTime, ":", "")) < Val(NewSDAy.ToString("HHmm", CultureInfo.InvariantCulture))) Then
-                                        cmbSlotTimeTo.Items.Add(NewSDAy.ToString("HH:mm", CultureInfo.InvariantCulture))
+                                    If (Val(Replace(sStartTime, ":", "")) < Val(SlotTime.ToString("HHmm", CultureInfo.InvariantCulture))) Then
+                                        cmbSlotTimeTo.Items.Add(SlotTime.ToString("HH:mm", CultureInfo.InvariantCulture))
                                     End If
                                 End If
 
@@ -924,15 +924,15 @@ Public Class RadiologyAppointmentPage
 
                     Dim duration = CInt(drow("SlotDuation"))
 
-                    ' Exit While above skips this step, so after a conflict NewSDAy still holds
+                    ' Exit While above skips this step, so after a conflict SlotTime still holds
                     ' the conflicting time.
-                    NewSDAy = NewSDAy.AddMinutes(duration)
+                    SlotTime = SlotTime.AddMinutes(duration)
 
 
                     ''BELOW CONDITION WILL FALSE WITH CASES OF BELOW
                     '''ToTime=12:30 and Frequancy is 15.
                     ''''so we need to do sanity check with total time to avoid invalid time conditions
-                    If ((NewSDAy > drow("ToTime")) And drSchedule.Rows.Count = 1) Then
+                    If ((SlotTime > drow("ToTime")) And dtSchedule.Rows.Count = 1) Then
                         ' With a single schedule row, stepping past ToTime also counts as found.
                         ' For example, ToTime 12:30 with 20-minute steps from 12:00 stops at
                         ' 12:40. That 12:40 is then offered only if nothing else was listed.
@@ -943,10 +943,10 @@ Public Class RadiologyAppointmentPage
                 End While
 
 
-                ' NewSDAy can equal ToTime here only when Exit While fired on that very step. That
+                ' SlotTime can equal ToTime here only when Exit While fired on that very step. That
                 ' step is then offered as the end time.
-                If NewSDAy = drow("ToTime") Then
-                    cmbSlotTimeTo.Items.Add(NewSDAy.ToString("HH:mm", CultureInfo.InvariantCulture))
+                If SlotTime = drow("ToTime") Then
+                    cmbSlotTimeTo.Items.Add(SlotTime.ToString("HH:mm", CultureInfo.InvariantCulture))
                 End If
 
                 ' The first row that ends in a conflict stops the walk, so later schedule rows are
@@ -954,7 +954,7 @@ Public Class RadiologyAppointmentPage
                 ' choice, so this path never leaves the list empty.
                 If bFound Then
                     If cmbSlotTimeTo.Items.Count = 0 Then
-                        cmbSlotTimeTo.Items.Add(NewSDAy.ToString("HH:mm", CultureInfo.InvariantCulture))
+                        cmbSlotTimeTo.Items.Add(SlotTime.ToString("HH:mm", CultureInfo.InvariantCulture))
                     End If
                     Exit For
                 End If
@@ -1105,7 +1105,7 @@ Public Class RadiologyAppointmentPage
                 Dim isSuccess As Boolean
                 Dim FromTime As String
                 Dim ToTime As String
-                Dim oldFromTime As String
+                Dim oldToTime As String
 
                 If txtPatientId.Value <> "" Then _RadDto.PatientNo = txtPatientId.Value
 
@@ -1134,12 +1134,12 @@ Public Class RadiologyAppointmentPage
 
                 ' Split always returns at least one piece. Only the first two comma pieces are
                 ' kept, e.g. "A, B, C" stores Address1 "A" and Address2 " B".
-                Dim newAdress() As String = txtAddress.Value.Split(",")
-                If Not newAdress Is Nothing And newAdress.Length > 1 Then
-                    _RadDto.Address1 = newAdress(0).Replace("'", "''")
-                    _RadDto.Address2 = newAdress(1).Replace("'", "''")
-                ElseIf newAdress.Length = 1 Then
-                    _RadDto.Address1 = newAdress(0).Replace("'", "''")
+                Dim addressParts() As String = txtAddress.Value.Split(",")
+                If Not addressParts Is Nothing And addressParts.Length > 1 Then
+                    _RadDto.Address1 = addressParts(0).Replace("'", "''")
+                    _RadDto.Address2 = addressParts(1).Replace("'", "''")
+                ElseIf addressParts.Length = 1 Then
+                    _RadDto.Address1 = addressParts(0).Replace("'", "''")
                     _RadDto.Address2 = ""
                 End If
 
@@ -1213,8 +1213,8 @@ Public Class RadiologyAppointmentPage
 
                 ' hidoldtotime is filled only in edit mode, where it holds the end time the form
                 ' was loaded with.
-                oldFromTime = lblAppDate.InnerText & " " & hidoldtotime.Value
-                _genFun.ConvertToDate(oldFromTime, _RadDto.OldToTime, "dd/MM/yyyy HH:mm")
+                oldToTime = lblAppDate.InnerText & " " & hidoldtotime.Value
+                _genFun.ConvertToDate(oldToTime, _RadDto.OldToTime, "dd/MM/yyyy HH:mm")
 
                 If Request("AppSerial") <> "" AndAlso Request("AppSerial") IsNot Nothing Then
                     _RadDto.BK_SlNo = Request("AppSerial").Trim
