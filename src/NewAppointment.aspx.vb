@@ -99,8 +99,7 @@ Public Class RadiologyAppointmentPage
     ''' booking. Any failure is logged and redirects to ErrorForm.aspx.
     ''' </summary>
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim GenFun As New GenFunction
-        GenFun.CheckSession()
+        _genFun.CheckSession()
         ' Hidden on every request; handlers that bind the history turn it back on.
         AppHistoryDiv.Visible = False
         If Not IsPostBack Then
@@ -171,10 +170,9 @@ Public Class RadiologyAppointmentPage
 
                     If IsNothing(Request("pdcode")) = False Then
                         Dim ProcedureCode As String = Request("pdcode").Trim
-                        Dim objCssd As New CssdBLL
                         Dim dtProcedures As DataTable
                         Dim drProcedures As DataRow()
-                        dtProcedures = objCssd.GetProceduresOfEquipment(hdnMachineCode.Value, hdnEqTypeCode.Value)
+                        dtProcedures = _cssdBll.GetProceduresOfEquipment(hdnMachineCode.Value, hdnEqTypeCode.Value)
                         ' The requested procedure is selected only if this machine offers it;
                         ' otherwise the placeholder stays.
                         If dtProcedures.Rows.Count > 0 Then
@@ -189,9 +187,9 @@ Public Class RadiologyAppointmentPage
                         End If
                     End If
 
-                    GenFun.RunScript(Me, "$('#AppSearch').css('display','none');", True)
+                    _genFun.RunScript(Me, "$('#AppSearch').css('display','none');", True)
                     ' JavaScriptStringEncode keeps a quote in the DOB from breaking the script.
-                    GenFun.RunScript(Me, "SetAge('" & Web.HttpUtility.JavaScriptStringEncode(Trim(txtDOB.Value)) & "')", True)
+                    _genFun.RunScript(Me, "SetAge('" & Web.HttpUtility.JavaScriptStringEncode(Trim(txtDOB.Value)) & "')", True)
                     FillFreeSlots(Request("Date"), Request("Ecode"), Request("Time"), Request("AE"))
 
                 ElseIf Request("AE") = "E" Then
@@ -205,15 +203,13 @@ Public Class RadiologyAppointmentPage
                     _RadDto = _cssdBll.GetAppoinmentDTO(Request("AppSerial"))
 
                     ' No patient number on the appointment means an unregistered patient.
-                    If _RadDto.PatientNo.ToString().Length > 0 Then
-                        lblPatientID.InnerText = "Patient ID: " & _RadDto.PatientNo.ToString.Trim
+                    If _RadDto.PatientNo.Length > 0 Then
+                        lblPatientID.InnerText = "Patient ID: " & _RadDto.PatientNo.Trim
                         lblPatientID.Visible = True
                         txtPatientId.Value = _RadDto.PatientNo
-                        If _RadDto.PatientNo.ToString.Trim.Length > 0 Then
+                        If _RadDto.PatientNo.Trim.Length > 0 Then
                             Dim dAppDate As Date
-                            Dim strSelectAppDate As Date
                             _genFun.ConvertToDate(lblAppDate.InnerHtml, dAppDate, "dd/MM/yyyy")
-                            _genFun.ConvertToDate(Request("Date"), strSelectAppDate, "dd/MM/yyyy")
 
                             Dim AppHistory As DataTable
                             AppHistory = _cssdBll.GetMachineAppointmentHistory(_RadDto.PatientNo, dAppDate, 500, False)
@@ -231,7 +227,7 @@ Public Class RadiologyAppointmentPage
                             Dim PtCode As String = ""
                             Dim dtPatient As New DataTable
                             Dim dtptCode As New DataTable
-                            dtptCode = PatientBusinessLogic.GetPatientById(_RadDto.PatientNo.ToString.ToString.Trim(), "", "", "", "")
+                            dtptCode = PatientBusinessLogic.GetPatientById(_RadDto.PatientNo.Trim(), "", "", "", "")
                             If Not IsNothing(dtptCode) Then
                                 PtCode = dtptCode.Rows(0)("PTCODE").ToString()
                             End If
@@ -452,7 +448,6 @@ Public Class RadiologyAppointmentPage
     End Sub
 
     Protected Sub cmbSlotTimeTo_SelectedIndexChanged(sender As Object, e As System.EventArgs) Handles cmbSlotTimeTo.SelectedIndexChanged
-        Dim _genFun As New GenFunction
         If cmbSlotTimeTo.SelectedIndex >= 0 Then
             Dim tFromDate As Date = Nothing
             Dim tToDate As Date = Nothing
@@ -499,9 +494,7 @@ Public Class RadiologyAppointmentPage
         Dim dt As DataTable
         Dim DtAppointmentHistory As New DataTable
         Dim dtPatientType As New DataTable
-        Dim _cssdBll As New CssdBLL
         Dim _PatientCriDto As PatientDto = New PatientDto
-        Dim _genFun As New GenFunction
         Dim Allergy As String = " "
         clsCriteria.Clear()
         ' Bound without the Active filter so the patient's stored salutation can be selected. The
@@ -656,14 +649,12 @@ Public Class RadiologyAppointmentPage
         Dim clsBll As New PatientBLL
         Dim clsCriteria As New Criteria
         Dim dt As New DataTable
-        Dim _genFun As New GenFunction
         Try
             clsCriteria.Clear()
             If txtSearchPatientID.Value.Trim.Length > 0 Then
-                Dim PatientBLL As New PatientBLL
                 ' The typed number is normalized and written back to both the server and client
                 ' box, so the user sees what was searched.
-                txtSearchPatientID.Value = PatientBLL.PatientNumberConvert(txtSearchPatientID.Value.Trim)
+                txtSearchPatientID.Value = clsBll.PatientNumberConvert(txtSearchPatientID.Value.Trim)
                 RunScript("$('#txtSearchPatientID').val('" & Web.HttpUtility.JavaScriptStringEncode(txtSearchPatientID.Value) & "')")
                 clsCriteria.Add("PtNo", "=", txtSearchPatientID.Value.Trim, "AND")
             End If
@@ -739,9 +730,7 @@ Public Class RadiologyAppointmentPage
     ''' the list. Every call in this class discards the return value.
     ''' </summary>
     Private Function FillFreeSlots(sDate As String, sMachines As String, sStartTime As String, sMode As String, Optional nAppSerial As Long = 0) As System.Collections.IEnumerable
-        Dim _genFun As New GenFunction
         Dim objSchedule As New ScheduleBLL()
-        Dim objEquipment As New CssdBLL()
         Dim objAppointment As New AppointmentBLL()
         Dim dtSchedule As DataTable = New DataTable
         Dim dtAppointments As DataTable = New DataTable
@@ -773,9 +762,9 @@ Public Class RadiologyAppointmentPage
             ' Cleared first so a rebuild never mixes in end times from an earlier call.
             cmbSlotTimeTo.Items.Clear()
 
-            dtSchedule = objEquipment.GetScheduleForMachine(sMachines, ScheduleDate, ScheduleDate, Session("HoCode"))
-            dtAppointments = objEquipment.GetAppointmentForMachine(sMachines, ScheduleDate, ScheduleDate, "")
-            dtBlockings = objEquipment.GetAppSlotBlockingForMachine(sMachines, ScheduleDate, ScheduleDate)
+            dtSchedule = _cssdBll.GetScheduleForMachine(sMachines, ScheduleDate, ScheduleDate, Session("HoCode"))
+            dtAppointments = _cssdBll.GetAppointmentForMachine(sMachines, ScheduleDate, ScheduleDate, "")
+            dtBlockings = _cssdBll.GetAppSlotBlockingForMachine(sMachines, ScheduleDate, ScheduleDate)
 
             For Each drow As DataRow In dtSchedule.Rows
 
