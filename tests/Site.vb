@@ -1,5 +1,3 @@
-Imports System.Net
-
 ''' <summary>
 ''' One browser on the site that run.sh serves: its own cookies, the sign-in stand-in, and Web
 ''' Forms postbacks that send the form as the last page rendered it.
